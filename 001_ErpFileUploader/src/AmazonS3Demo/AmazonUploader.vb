@@ -30,7 +30,7 @@ Namespace AmazonS3Demo
                 ' folder. For example, "C:\docs\inv.pdf" becomes the key "inv.pdf". Two local
                 ' files with the same name therefore map to the same key. S3 then keeps only the
                 ' one written last.
-                _fileNameInS3 = IO.Path.GetFileName(value)
+                _fileNameInS3 = System.IO.Path.GetFileName(value)
             End Set
         End Property
 
