@@ -88,7 +88,7 @@ Public Module Harness
         For Each p As Process In Started
             If Not p.HasExited Then p.Kill()
         Next
-        For Each folder As String In Folders
+        For Each folder As String In If(Environment.GetEnvironmentVariable("KEEP_TEST_FOLDERS") Is Nothing, Folders, New List(Of String))
             Directory.Delete(folder, True)
         Next
     End Sub
@@ -163,9 +163,10 @@ Public Module Harness
 
     ''' <summary>The environment the programs run in: the display, Windows-style paths, the stand-ins.</summary>
     Public Function Env(Optional ByVal xdg As String = Nothing) As Dictionary(Of String, String)
+        Dim trust As String = Path.Combine(WebDir, "xdg")
         Return New Dictionary(Of String, String) From {
             {"DISPLAY", Display}, {"MONO_IOMAP", "all"}, {"http_proxy", m_proxy}, {"no_proxy", "127.0.0.1"},
-            {"XDG_CONFIG_HOME", If(xdg, Path.Combine(WebDir, "xdg"))}, {"AWS_ENDPOINT_URL_S3", m_s3}}
+            {"XDG_CONFIG_HOME", If(xdg, trust)}, {"AWS_ENDPOINT_URL_S3", m_s3}}
     End Function
 
     Public Function Quote(ByVal args() As String) As String
