@@ -173,10 +173,16 @@ Public Module Harness
         Return String.Join(" ", Array.ConvertAll(args, Function(a) """" & a & """"))
     End Function
 
-    ''' <summary>Starts the program with mono and waits for it to end.</summary>
-    Public Sub Run(ByVal exe As String, ByVal environment As IDictionary(Of String, String), ByVal ParamArray args() As String)
+    ''' <summary>Starts the program with mono.</summary>
+    Public Function Launch(ByVal exe As String, ByVal environment As IDictionary(Of String, String), ByVal ParamArray args() As String) As Process
         Dim p As Process = Start("mono", Quote({exe}) & " " & Quote(args), environment)
         p.BeginOutputReadLine()
+        Return p
+    End Function
+
+    ''' <summary>Starts the program with mono and waits for it to end.</summary>
+    Public Sub Run(ByVal exe As String, ByVal environment As IDictionary(Of String, String), ByVal ParamArray args() As String)
+        Dim p As Process = Launch(exe, environment, args)
         If Not p.WaitForExit(120000) Then
             p.Kill()
             Throw New TimeoutException(exe & " did not end")
