@@ -63,7 +63,7 @@ Public Class DscTests
     Private Function Sign(ByVal store As String, ByVal click As String, ByVal ParamArray args() As String) As List(Of String)
         Dim environment = Env(store)
         Dim display As New Dictionary(Of String, String) From {{"DISPLAY", environment("DISPLAY")}}
-        Dim p As Process = Launch(exe, environment, args)
+        Dim p As Process = Launch(exe, environment, Nothing, args)
         Dim boxes As New List(Of String), clicked As New Dictionary(Of String, Date)
         Do Until p.WaitForExit(300)
             Dim buttons = Output("xdotool", "search --name ""^(Yes|No|OK)$""", display).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).

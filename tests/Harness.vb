@@ -53,7 +53,8 @@ Public Module Harness
         Return System.IO.File.ReadAllText(Path.Combine(Root, part, "examples", name))
     End Function
 
-    Private Function Start(ByVal fileName As String, ByVal args As String, Optional ByVal env As IDictionary(Of String, String) = Nothing) As Process
+    Private Function Start(ByVal fileName As String, ByVal args As String, Optional ByVal env As IDictionary(Of String, String) = Nothing,
+                           Optional ByVal errors As System.Text.StringBuilder = Nothing) As Process
         Dim info As New ProcessStartInfo(fileName, args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         If env IsNot Nothing Then
             For Each pair In env.Where(Function(e) e.Value IsNot Nothing)
@@ -61,6 +62,7 @@ Public Module Harness
             Next
         End If
         Dim p As Process = Process.Start(info)
+        AddHandler p.ErrorDataReceived, Sub(sender, e) errors?.AppendLine(e.Data)
         p.BeginErrorReadLine()
         Return p
     End Function
@@ -174,19 +176,23 @@ Public Module Harness
     End Function
 
     ''' <summary>Starts the program with mono.</summary>
-    Public Function Launch(ByVal exe As String, ByVal environment As IDictionary(Of String, String), ByVal ParamArray args() As String) As Process
-        Dim p As Process = Start("mono", Quote({exe}) & " " & Quote(args), environment)
+    Public Function Launch(ByVal exe As String, ByVal environment As IDictionary(Of String, String), ByVal errors As System.Text.StringBuilder,
+                           ByVal ParamArray args() As String) As Process
+        Dim p As Process = Start("mono", Quote({exe}) & " " & Quote(args), environment, errors)
         p.BeginOutputReadLine()
         Return p
     End Function
 
-    ''' <summary>Starts the program with mono and waits for it to end.</summary>
+    ''' <summary>Starts the program with mono and waits for it to end, as it does, with exit code 0.</summary>
     Public Sub Run(ByVal exe As String, ByVal environment As IDictionary(Of String, String), ByVal ParamArray args() As String)
-        Dim p As Process = Launch(exe, environment, args)
+        Dim errors As New System.Text.StringBuilder()
+        Dim p As Process = Launch(exe, environment, errors, args)
         If Not p.WaitForExit(120000) Then
             p.Kill()
             Throw New TimeoutException(exe & " did not end")
         End If
+        p.WaitForExit()
+        If p.ExitCode <> 0 Then Throw New Exception(exe & " ended with " & p.ExitCode & ": " & errors.ToString())
     End Sub
 
     ''' <summary>Every request the web stand-in has had, oldest first.</summary>
