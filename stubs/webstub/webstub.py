@@ -91,6 +91,8 @@ def generate_irn(body, headers, wep):
     day = datetime.datetime.strptime(dt, '%d/%m/%Y')
     year = day.year if day.month >= 4 else day.year - 1
     irn = hashlib.sha256(('%s%d-%02d%s%s' % (gstin, year, (year + 1) % 100, typ, no)).encode()).hexdigest()
+    if irn in IRNS and IRNS[irn]['CancelDate']:
+        return refuse('2150', 'Duplicate IRN: %s was cancelled.' % irn)
     if irn not in IRNS:
         ack_no, ack_date = next(ACK_NO), now()
         qr = json.dumps({'SellerGstin': gstin, 'BuyerGstin': (find(body, 'BuyerDtls') or {}).get('Gstin'),
