@@ -64,8 +64,9 @@ Public Class DscTests
         Dim environment = Env(store)
         Dim display As New Dictionary(Of String, String) From {{"DISPLAY", environment("DISPLAY")}}
         Dim p As Process = Launch(exe, environment, Nothing, args)
-        Dim boxes As New List(Of String), clicked As New Dictionary(Of String, Date)
+        Dim boxes As New List(Of String), clicked As New Dictionary(Of String, Date), deadline As Date = Date.Now.AddMinutes(2)
         Do Until p.WaitForExit(300)
+            If Date.Now > deadline Then p.Kill() : Throw New TimeoutException("ErpDSC did not end")
             Dim buttons = Output("xdotool", "search --name ""^(Yes|No|OK)$""", display).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).
                 ToDictionary(Function(id) id, Function(id) Output("xdotool", "getwindowname " & id, display).Trim())
             Dim target = buttons.FirstOrDefault(Function(b) b.Value = click OrElse buttons.Count = 1)
