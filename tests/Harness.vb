@@ -90,7 +90,7 @@ Public Module Harness
         For Each p As Process In Started
             If Not p.HasExited Then p.Kill()
         Next
-        For Each folder As String In If(Environment.GetEnvironmentVariable("KEEP_TEST_FOLDERS") Is Nothing, Folders, New List(Of String))
+        For Each folder As String In Folders
             Directory.Delete(folder, True)
         Next
     End Sub
