@@ -27,6 +27,10 @@ Public Class EInvoiceTests
         Return Write(name, Example(PART, "cancel_irn.json").Replace("<Irn from the reply of einvoice.json>", irn))
     End Function
 
+    Private Function EwbNumbered(ByVal name As String, ByVal ewbNo As String) As String
+        Return Write(name, Example(PART, "ewaybill_number.json").Replace("<EwbNo from the reply of ewaybill.json>", ewbNo))
+    End Function
+
     Private Sub Uploader(ByVal ParamArray args() As String)
         Run(exe, Env(), args)
     End Sub
@@ -110,7 +114,7 @@ Public Class EInvoiceTests
         Assert.Equal(Date.Today.ToString("yyyy-MM-dd"), r("EwbDt"))
         Assert.Equal(Date.Today.AddDays(4).ToString("yyyy-MM-dd") & " 23:59:00", r("ValidUpto"))
 
-        Dim cancel As String = Write("cancel_e4.json", Example(PART, "ewaybill_number.json").Replace("<EwbNo from the reply of ewaybill.json>", ewbNo))
+        Dim cancel As String = EwbNumbered("cancel_e4.json", ewbNo)
         Uploader("-p", "WEBTEL", "-ji", Win(cancel), "-mode", "EWB", "-h", Win(ini), "-cancel", "Y")
         r = Reply(Path.Combine(work, "cancel_e4.txt"))
         Assert.Equal(ewbNo, r("EwbNo"))
@@ -119,7 +123,7 @@ Public Class EInvoiceTests
 
     <Fact> Public Sub E5_EwayBillPdfByAddressAndInBase64()
         Dim ewbNo As String = Ewb("E5-0001")
-        Dim number As String = Write("print.json", Example(PART, "ewaybill_number.json").Replace("<EwbNo from the reply of ewaybill.json>", ewbNo))
+        Dim number As String = EwbNumbered("print.json", ewbNo)
 
         Uploader("-p", "WEBTEL", "-ji", Win(number), "-mode", "EWB", "-downpdf", "1", "-img", Path.Combine(work, "p1.png"))
         Dim byAddress As String = Path.Combine(work, ewbNo & "_printewbdetail2.pdf")
