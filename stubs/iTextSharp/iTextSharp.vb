@@ -31,7 +31,6 @@ End Namespace
 Namespace iTextSharp.text.pdf
 
     Public Class PdfReader
-        Implements IDisposable
         Friend ReadOnly Document As PdfSharp.Pdf.PdfDocument
 
         Public Sub New(ByVal filename As String)
@@ -48,13 +47,12 @@ Namespace iTextSharp.text.pdf
             Document.Close()
         End Sub
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Public Sub Dispose()
             Document.Dispose()
         End Sub
     End Class
 
     Public Class PdfStamper
-        Implements IDisposable
         Private ReadOnly m_appearance As PdfSignatureAppearance
 
         Private Sub New(ByVal appearance As PdfSignatureAppearance)
@@ -76,7 +74,7 @@ Namespace iTextSharp.text.pdf
             m_appearance.Output.Flush()
         End Sub
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Public Sub Dispose()
         End Sub
     End Class
 
