@@ -63,7 +63,8 @@ Public Class DscTests
     Private Function Sign(ByVal store As String, ByVal click As String, ByVal ParamArray args() As String) As List(Of String)
         Dim environment = Env(store)
         Dim display As New Dictionary(Of String, String) From {{"DISPLAY", environment("DISPLAY")}}
-        Dim p As Process = Launch(exe, environment, Nothing, args)
+        Dim errors As New StringBuilder()
+        Dim p As Process = Launch(exe, environment, errors, args)
         Dim boxes As New List(Of String), clicked As New Dictionary(Of String, Date), deadline As Date = Date.Now.AddMinutes(2)
         Do Until p.WaitForExit(300)
             If Date.Now > deadline Then p.Kill() : Throw New TimeoutException("ErpDSC did not end")
@@ -76,6 +77,8 @@ Public Class DscTests
             Output("xdotool", "mousemove --window " & target.Key & " 10 10 click 1", display)
             clicked(target.Key) = Date.Now
         Loop
+        p.WaitForExit()
+        Assert.True(p.ExitCode = 0, "ErpDSC ended with " & p.ExitCode & ": " & errors.ToString())
         Return boxes
     End Function
 

@@ -68,7 +68,7 @@ Public Class frm_dsc
 ' Both the success and failure paths reach this label, so the program always exits after one
 ' attempt.
 ERR_HANDLER:
-        Application.Exit()
+        End
     End Sub
 
     '##########################################################################################################
