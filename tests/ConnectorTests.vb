@@ -64,13 +64,14 @@ Public Class ConnectorTests
 
     <Fact> Public Sub C2_WritesTheRowsAndTheirSchema()
         Connector("1", "gst_sales", Write("schema.sql", SCHEMA), Write("data.xml", ROWS))
-        Dim outFile As String = Path.Combine(work, "out.xml")
-        Connector("2", "gst_sales", outFile)
+        Dim outDir As String = Directory.CreateDirectory(Path.Combine(work, "ConnUP")).FullName
+        Dim outFile As String = Path.Combine(outDir, "Out.xml")
+        Connector("2", "gst_sales", Win(outFile))
 
         Dim written = XDocument.Load(outFile).Root.Elements().ToList()
         Assert.Equal(2, written.Count)
         Assert.Equal("Bharat Steel", written(1).Element("party").Value)
-        Dim schemaText As String = System.IO.File.ReadAllText(Path.Combine(work, "out.xsd"))
+        Dim schemaText As String = System.IO.File.ReadAllText(Path.Combine(outDir, "Out.xsd"))
         Assert.Contains("name=""amount"" type=""xs:double""", schemaText)
         Assert.False(System.IO.File.Exists(Path.Combine(appDir, "op_result.xml")))
     End Sub

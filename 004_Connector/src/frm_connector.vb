@@ -108,7 +108,7 @@ cleanup:
 
         If delete_data_file AndAlso pData.table_data_file <> "" Then
             File.Delete(pData.table_data_file)
-            File.Delete(pData.table_data_file.ToLower.Replace(".xml", ".xsd"))
+            File.Delete(Path.ChangeExtension(pData.table_data_file, ".xsd"))
         End If
 
         If delete_result_file Then
@@ -261,7 +261,7 @@ errHandler:
             File.Delete(data_file_name)
             data.WriteXml(data_file_name)
             If gen_schema_file Then
-                data.WriteXmlSchema(data_file_name.ToLower.Replace(".xml", ".xsd"))
+                data.WriteXmlSchema(Path.ChangeExtension(data_file_name, ".xsd"))
             End If
             Return data_file_name
         End If
@@ -277,7 +277,7 @@ errHandler:
         writeLogEntry(errvar, True, "convert_datatable_to_xml", errstack)
         File.Delete(data_file_name)
         If gen_schema_file Then
-            File.Delete(data_file_name.ToLower.Replace(".xml", ".xsd"))
+            File.Delete(Path.ChangeExtension(data_file_name, ".xsd"))
         End If
         Return ""
 
