@@ -119,7 +119,7 @@ Public Module Harness
     Public ReadOnly Property Display() As String
         Get
             If m_display Is Nothing Then
-                Dim xvfb As Process = Keep(Start("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp"))
+                Dim xvfb As Process = Keep(Start("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp -noreset"))
                 m_display = ":" & xvfb.StandardOutput.ReadLine()
             End If
             Return m_display
