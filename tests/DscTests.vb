@@ -57,7 +57,7 @@ Public Class DscTests
     End Function
 
     ''' <summary>
-    ''' Runs the program, answers each message box by clicking the named button (or its only one),
+    ''' Runs the program, answers each message box by clicking the named button (or its OK),
     ''' and answers the buttons of every box shown, such as "No,Yes".
     ''' </summary>
     Private Function Sign(ByVal store As String, ByVal click As String, ByVal ParamArray args() As String) As List(Of String)
@@ -70,7 +70,7 @@ Public Class DscTests
             If Date.Now > deadline Then p.Kill() : Throw New TimeoutException("ErpDSC did not end")
             Dim buttons = Output("xdotool", "search --name ""^(Yes|No|OK)$""", display).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).
                 ToDictionary(Function(id) id, Function(id) Output("xdotool", "getwindowname " & id, display).Trim())
-            Dim target = buttons.FirstOrDefault(Function(b) b.Value = click OrElse buttons.Count = 1)
+            Dim target = buttons.FirstOrDefault(Function(b) b.Value = click OrElse b.Value = "OK")
             If target.Key Is Nothing OrElse (clicked.ContainsKey(target.Key) AndAlso Date.Now < clicked(target.Key).AddSeconds(5)) Then Continue Do
             If Not clicked.ContainsKey(target.Key) Then boxes.Add(String.Join(",", buttons.Values.OrderBy(Function(b) b)))
             Thread.Sleep(500)
