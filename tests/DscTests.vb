@@ -15,16 +15,20 @@ Public Class DscTests
     Private ReadOnly work As String = NewFolder()
     Private ReadOnly source As String = MakePdf(Path.Combine(work, "invoice.pdf"), 2)
 
-    ''' <summary>An XDG folder whose "My" store holds a certificate with its key, or nothing.</summary>
+    ''' <summary>
+    ''' An XDG folder whose "My" store holds the certificate of signer.pem with its key, or nothing.
+    ''' The key is fixed: Mono 6.8 leaves a stored certificate without its key when a part of the key,
+    ''' at its full length, starts with 00 and a byte under 80 hex, as some fresh OpenSSL keys do.
+    ''' </summary>
     Private Shared Function MakeStore(ByVal withCertificate As Boolean) As String
         Dim folder As String = NewFolder()
         Directory.CreateDirectory(Path.Combine(folder, ".mono", "certs", "My"))
         If withCertificate Then
             Dim f = Function(name As String) Path.Combine(folder, name)
             Dim env As New Dictionary(Of String, String) From {{"XDG_CONFIG_HOME", folder}}
-            Output("openssl", "req -x509 -newkey rsa:2048 -nodes -days 30 -subj /CN=Acme-Signer -keyout " & f("key.pem") & " -out " & f("cert.pem"))
-            Output("openssl", "pkcs12 -export -legacy -passout pass:secret -in " & f("cert.pem") & " -inkey " & f("key.pem") & " -out " & f("cert.p12"))
-            Output("openssl", "x509 -outform DER -in " & f("cert.pem") & " -out " & f("cert.cer"))
+            Dim signer As String = Path.Combine(Root, "tests", "signer.pem")
+            Output("openssl", "pkcs12 -export -legacy -passout pass:secret -in " & signer & " -out " & f("cert.p12"))
+            Output("openssl", "x509 -outform DER -in " & signer & " -out " & f("cert.cer"))
             Output("certmgr", "-add -c My " & f("cert.cer"), env)
             Output("certmgr", "-importKey -c -p secret My " & f("cert.p12"), env)
         End If
