@@ -60,6 +60,10 @@ Public Class ConnectorTests
         Assert.Equal({"Acme Traders|INV-1|1250.5", "Bharat Steel|INV-2|99"}, Query("select * from [gst_sales] order by invoice_no"))
         Assert.False(System.IO.File.Exists(schemaFile))
         Assert.False(System.IO.File.Exists(dataFile))
+
+        Connector("1", "gst sales", Write("spaced.sql", SCHEMA.Replace("[gst_sales]", "[gst sales]")), Write("spaced.xml", ROWS))
+        Assert.Equal("true", Result().Element("success").Value)
+        Assert.Equal({"Acme Traders|INV-1|1250.5", "Bharat Steel|INV-2|99"}, Query("select * from [gst sales] order by invoice_no"))
     End Sub
 
     <Fact> Public Sub C2_WritesTheRowsAndTheirSchema()

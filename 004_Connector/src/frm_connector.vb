@@ -228,7 +228,7 @@ errHandler:
                 Dim ds As DataSet = New DataSet("xml_data_set")
                 ds.ReadXml(data_file)
                 Dim dt As DataTable = ds.Tables(0).Copy
-                dt.TableName = pData.target_table_name.Replace(" ", "_")
+                dt.TableName = pData.target_table_name
                 'expect only one table...
                 ds.Dispose()
                 Return dt
