@@ -70,8 +70,9 @@ Namespace iTextSharp.text.pdf
             End Get
         End Property
 
+        ''' <summary>As in iTextSharp, closing again once signing has closed the output does nothing.</summary>
         Public Sub Close()
-            m_appearance.Output.Flush()
+            If m_appearance.Output.CanWrite Then m_appearance.Output.Flush()
         End Sub
 
         Public Sub Dispose()
