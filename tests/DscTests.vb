@@ -117,6 +117,21 @@ Public Class DscTests
         Assert.True(Drawn(source, 2))
         Assert.False(Drawn(source, 1))
         Assert.False(System.IO.File.Exists(Path.Combine(work, "temp_dsc.pdf")))
+
+        ' Yes: Mono cannot open the document, and the signed file stays.
+        Dim opened As String = MakePdf(Path.Combine(work, "opened.pdf"), 1)
+        Assert.Equal({"No,Yes", "OK"}, Sign(SignerStore, "Yes", "-s", Win(opened)))
+        Assert.Contains("Signature Validation: Signature is Valid.", Signature(opened))
+
+        ' A bare file name is taken from the working directory.
+        Dim bare As String = MakePdf(Path.Combine(work, "bare.pdf"), 1), cwd As String = Directory.GetCurrentDirectory()
+        Directory.SetCurrentDirectory(work)
+        Try
+            Sign(SignerStore, "OK", "-s", "bare.pdf", "-a", "no_prompt")
+        Finally
+            Directory.SetCurrentDirectory(cwd)
+        End Try
+        Assert.Contains("Signature Validation: Signature is Valid.", Signature(bare))
     End Sub
 
     <Fact> Public Sub D2_SignsIntoTheOutputFileAndOnlyReportsSuccess()
@@ -127,6 +142,9 @@ Public Class DscTests
         Assert.Equal({"OK"}, boxes)
         Assert.Contains("Signature Validation: Signature is Valid.", Signature(output))
         Assert.Equal(original, System.IO.File.ReadAllBytes(source))
+
+        Assert.Equal({"OK"}, Sign(SignerStore, "OK", "-s", Win(source), "-o", Win(source), "-a", "no_prompt"))
+        Assert.Contains("Signature Validation: Signature is Valid.", Signature(source))
     End Sub
 
     <Fact> Public Sub D3_NoCertificateChosenSignsNothing()

@@ -150,20 +150,24 @@ ERR_HANDLER:
 
             ' The source is replaced only after the reader, stamper and stream are closed, so the
             ' temporary file is complete and the source is no longer held open.
+            ' The copy overwrites the source, so a failed copy leaves the original in place.
             If use_temp_file = True Then
-                System.IO.File.Delete(m_source_file)
-                System.IO.File.Copy(temp_file, m_source_file)
+                System.IO.File.Copy(temp_file, m_source_file, True)
                 System.IO.File.Delete(temp_file)
                 ' From here on, temp_file names the signed document that is opened below.
                 temp_file = m_source_file
             End If
+            ' The signed document is complete, so the handler below, which deletes a partial
+            ' output, must no longer name it.
+            Dim signed_file     As String = temp_file
+            temp_file = ""
             
             If m_prompt_for_open = False Then
                 MsgBox("The document was successfully signed.", MsgBoxStyle.Information, MSG_TITLE)
             ElseIf m_prompt_for_open = True Then
                 If MsgBox("The document was successfully signed." + vbCrLf + "Open it now?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, MSG_TITLE) = MsgBoxResult.Yes Then
                     ' Opens the file with the viewer Windows associates with .pdf.
-                    System.Diagnostics.Process.Start(temp_file)
+                    System.Diagnostics.Process.Start(signed_file)
                 End If
             End If
         Else
@@ -247,8 +251,9 @@ ERR_HANDLER:
 
         If m_output_file <> "" Then
             If getFileExtension(m_output_file).ToLower <> "pdf" Then GoTo ERR_HANDLER
-            ' The existing output is removed here, before any certificate is chosen.
-            System.IO.File.Delete(m_output_file)
+            ' The existing output is removed here, before any certificate is chosen, unless it is
+            ' the source itself, which is then signed in place.
+            If m_output_file.Trim.ToLower <> m_source_file.Trim.ToLower Then System.IO.File.Delete(m_output_file)
         End If
 
         Exit Sub
@@ -275,7 +280,7 @@ ERR_HANDLER:
     '##########################################################################################################
     Private Function getFileAbsolutePath(ByVal filename As String) As String
         ' Returns the folder with its trailing backslash, so "C:\docs\a.pdf" gives "C:\docs\". A
-        ' name with no backslash is returned unchanged.
+        ' name with no backslash has no folder and gives "", the working directory.
         On Error GoTo ERR_HANDLER
         Dim index As Int32 = -1
 
@@ -288,7 +293,7 @@ ERR_HANDLER:
         Next
 
         If index = -1 Then
-            GoTo ERR_HANDLER
+            Return ""
         Else
             Return Strings.Left(filename, index)
         End If
