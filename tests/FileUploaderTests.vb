@@ -78,6 +78,11 @@ Public Class FileUploaderTests
             Assert.Matches("AllUsers</URI></Grantee><Permission>READ<", acl.ReadToEnd())
         End Using
         Assert.Contains("Web Url ->" & WebUrl, Log())
+
+        SetSetting("AWSSubBucketName", "invoices")
+        Uploader("-mode", "FTP", "-fi", Win(file))
+        Http("HEAD", s3Address & "/erp-documents/invoices/" & name).Close()
+        Assert.Contains("Web Url ->https://erp-documents.s3.amazonaws.com/invoices/" & name, Log())
     End Sub
 
     <Fact> Public Sub F2_PostsTheMessageWithTheAddressAndWritesTheResponseXml()

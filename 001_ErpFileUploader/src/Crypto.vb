@@ -4,14 +4,13 @@ Imports System.IO
 Imports System.Text
 
 Public Class Crypto
-    Const PASSWORD_ENCRYPT_KEY As String = "YOUR_PASSWORD_ENCRYPT_KEY"
     ' Note: It is highly recommended that you set your own salt value here
     Private Shared _salt As Byte() = Encoding.ASCII.GetBytes("YOUR_SALT_VALUE")
 
     ''' <summary>
     ''' Empty text or empty secret gives "", so "" cannot tell no input from a real result.
     ''' </summary>
-    Public Shared Function EncryptStringAES(ByVal plainText As String, Optional ByVal sharedSecret As String = PASSWORD_ENCRYPT_KEY) As String
+    Public Shared Function EncryptStringAES(ByVal plainText As String, ByVal sharedSecret As String) As String
 
         If String.IsNullOrEmpty(plainText) Then
             Return ""
@@ -70,7 +69,7 @@ Public Class Crypto
     ''' Bad Base64 or a wrong secret throws. Finally does not catch, so the exception reaches the
     ''' caller.
     ''' </summary>
-    Public Shared Function DecryptStringAES(ByVal cipherText As String, Optional ByVal sharedSecret As String = PASSWORD_ENCRYPT_KEY) As String
+    Public Shared Function DecryptStringAES(ByVal cipherText As String, ByVal sharedSecret As String) As String
 
         If String.IsNullOrEmpty(cipherText) Then
             Return ""

@@ -131,10 +131,12 @@ Namespace AmazonS3Demo
             End With
             ' Upload blocks the calling thread until the transfer finishes or throws.
             fileTransferUtility.Upload(fileTransferUtilityRequest)
+            fileTransferUtility.Dispose()
+            s3Client.Dispose()
             ' The address is built only after Upload has returned without an error. A failed
             ' transfer jumps to L0 before this line, so WebUrl never points at an object that was
-            ' not written.
-            _weburl = getWebUrl(_fileNameInS3)
+            ' not written. The object lies under the subfolder, so the address names it too.
+            _weburl = getWebUrl(If(_subDirectoryInBucket = "", _fileNameInS3, _subDirectoryInBucket + "/" + _fileNameInS3))
             ' Success clears ErrorDesc here, after getWebUrl and get_file_mimetype have run. So a
             ' description either of them stored is dropped. A missing endpoint therefore still
             ' gives True, an empty ErrorDesc and a WebUrl of "Undefined - WebUrl not defined.".
@@ -143,6 +145,8 @@ Namespace AmazonS3Demo
 ' This label is reached only by an error jump, because the success path returns just above it.
 L0:
             _error = Err.Description
+            If fileTransferUtility IsNot Nothing Then fileTransferUtility.Dispose()
+            If s3Client IsNot Nothing Then s3Client.Dispose()
             ' WebUrl is cleared on failure, so an address from an earlier successful call on the
             ' same instance is not left behind next to False.
             Me._weburl = ""
