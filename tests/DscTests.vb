@@ -124,13 +124,8 @@ Public Class DscTests
         Assert.Contains("Signature Validation: Signature is Valid.", Signature(opened))
 
         ' A bare file name is taken from the working directory.
-        Dim bare As String = MakePdf(Path.Combine(work, "bare.pdf"), 1), cwd As String = Directory.GetCurrentDirectory()
-        Directory.SetCurrentDirectory(work)
-        Try
-            Sign(SignerStore, "OK", "-s", "bare.pdf", "-a", "no_prompt")
-        Finally
-            Directory.SetCurrentDirectory(cwd)
-        End Try
+        Dim bare As String = MakePdf(Path.Combine(work, "bare.pdf"), 1)
+        InFolder(work, Sub() Sign(SignerStore, "OK", "-s", "bare.pdf", "-a", "no_prompt"))
         Assert.Contains("Signature Validation: Signature is Valid.", Signature(bare))
     End Sub
 

@@ -195,6 +195,17 @@ Public Module Harness
         If p.ExitCode <> 0 Then Throw New Exception(exe & " ended with " & p.ExitCode & ": " & errors.ToString())
     End Sub
 
+    ''' <summary>Runs the action in the folder, which the programs it starts take as their working directory.</summary>
+    Public Sub InFolder(ByVal folder As String, ByVal action As Action)
+        Dim before As String = Directory.GetCurrentDirectory()
+        Directory.SetCurrentDirectory(folder)
+        Try
+            action()
+        Finally
+            Directory.SetCurrentDirectory(before)
+        End Try
+    End Sub
+
     ''' <summary>Every request the web stand-in has had, oldest first.</summary>
     Public Function Requests() As List(Of JObject)
         Dim file As String = Path.Combine(WebDir, "requests.jsonl")
