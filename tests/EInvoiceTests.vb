@@ -76,6 +76,15 @@ Public Class EInvoiceTests
         Assert.Equal("true", r("IsSuccess"))
         Assert.Contains("""Irn"": """ & r("Irn") & """", QrText(Path.Combine(work, "E1-0001.png")))
         Assert.Contains("QrImage processed...", Log())
+
+        ' -img before -ji, a bare input name, no -img: the reply still lands beside the input.
+        Uploader("-p", "WEBTEL", "-img", Path.Combine(work, "E1-0002.png"), "-ji", Win(Document("einvoice.json", "E1-0002")))
+        Assert.Equal(ExpectedIrn("E1-0002"), Reply(Path.Combine(work, "E1-0002.txt"))("Irn"))
+        Document("einvoice.json", "E1-0003")
+        InFolder(work, Sub() Uploader("-p", "WEBTEL", "-ji", "E1-0003.json", "-img", Path.Combine(work, "E1-0003.png")))
+        Assert.Equal(ExpectedIrn("E1-0003"), Reply(Path.Combine(work, "E1-0003.txt"))("Irn"))
+        Uploader("-p", "WEBTEL", "-ji", Win(Document("einvoice.json", "E1-0004")))
+        Assert.Equal(ExpectedIrn("E1-0004"), Reply(Path.Combine(work, "eInvoice_Response.txt"))("Irn"))
     End Sub
 
     <Fact> Public Sub E2_CancelOfAnIrnWritesTheReplyBesideTheInput()
@@ -111,7 +120,7 @@ Public Class EInvoiceTests
         Assert.Equal("demo-oauth-token", request("headers")("authorization").ToString())
         Dim r = Reply(Path.Combine(work, "E4-0001.txt"))
         Assert.Matches("^\d{12}$", ewbNo)
-        Assert.Equal(Date.Today.ToString("yyyy-MM-dd"), r("EwbDt"))
+        Assert.Matches("^" & Date.Today.ToString("yyyy-MM-dd") & " \d\d:\d\d:\d\d$", r("EwbDt"))
         Assert.Equal(Date.Today.AddDays(4).ToString("yyyy-MM-dd") & " 23:59:00", r("ValidUpto"))
 
         Dim cancel As String = EwbNumbered("cancel_e4.json", ewbNo)
@@ -153,6 +162,8 @@ Public Class EInvoiceTests
         Assert.Equal("http://einvlive.webtel.in/v1.03/GenIRN2", LastRequest()("url").ToString())
         Generate("E7-0002", "-live", "N")
         Assert.Equal("http://einvsandbox.webtel.in/v1.03/GenIRN2", LastRequest()("url").ToString())
+        Uploader("-p", "WEBTEL", "-ji", Win(Document("ewaybill.json", "E7-0005")), "-mode", "EWB", "-h", Win(ini), "-live", "Y")
+        Assert.Equal("https://ewayasp.webtel.in/EWayBill/v1.3/GenEWB", LastRequest()("url").ToString())
     End Sub
 
     <Fact> Public Sub E7_BadProviderMissingOrNonJsonInputIsLoggedAndNothingSent()

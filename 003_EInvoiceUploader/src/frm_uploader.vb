@@ -128,6 +128,9 @@ Jumpout:
 
         On Error GoTo Jumpout
         lst = Environment.GetCommandLineArgs()
+        ' The reply and download paths below take the source file's folder, so it is read first.
+        j = Array.FindIndex(lst, Function(a) a.ToLower().Trim = "-ji")
+        If j > 0 AndAlso j < lst.GetUpperBound(0) Then m_sourcefile = lst(j + 1).Trim
 
         For j = 1 To lst.GetUpperBound(0)
             v = lst(j).ToLower().Trim   ' all switches are in lowercase
@@ -243,6 +246,10 @@ Jumpout:
             Err.Description = "Insufficient commandline parameters. Source filename with path must be provided and should be a JSON file (-ji)."
             GoTo Jumpout
         End If
+        ' without -img and -cancel the reply takes the default name beside the source file
+        If m_outputfile = "" Then
+            m_outputfile = System.IO.Path.Combine(getFileAbsolutePath(m_sourcefile), RESPONSE_FILENAME)
+        End If
 
         'commandline OK
         Return True
@@ -335,6 +342,8 @@ Jumpout:
         If lastloc <> -1 Then
             Return Strings.Left(fullfilename, lastloc)
         End If
+        ' a name without a folder lies in the working directory
+        Return ""
 
 Jumpout:
 
@@ -782,6 +791,7 @@ NoResponse:
         addDataRow(dt_attr_date, {"attr_name"}, {"date"})       ' DocDate
         addDataRow(dt_attr_date, {"attr_name"}, {"validupto"})      ' ValidUpto
         addDataRow(dt_attr_date, {"attr_name"}, {"ackdate"})        ' ackdate
+        addDataRow(dt_attr_date, {"attr_name"}, {"ewbdt"})          ' EwbDt
 
 
         Dim dr_attr_date() As DataRow = dt_attr_date.Select("attr_name='" & attr_name.Replace("'", "''") & "'")
@@ -958,15 +968,15 @@ Jumpout:
                                 End If
                             Case True   ' live 
                                 If m_iscancel = True Then
-                                    url_path = "http://ewayasp.webtel.in/EWayBill/v1.3/CancelEWB"
+                                    url_path = "https://ewayasp.webtel.in/EWayBill/v1.3/CancelEWB"
                                 Else
                                     Select Case m_download_pdf_option
                                         Case DOWN_PDF.PDF_OPTION_NONE
-                                            url_path = "http://ewayasp.webtel.in/EWayBill/v1.3/GenEWB"
+                                            url_path = "https://ewayasp.webtel.in/EWayBill/v1.3/GenEWB"
                                         Case DOWN_PDF.PDF_OPTION_ONE
-                                            url_path = "http://service.webtel.in/printeway/v1.3/printewbdetail2"
+                                            url_path = "https://service.webtel.in/printeway/v1.3/printewbdetail2"
                                         Case DOWN_PDF.PDF_OPTION_TWO
-                                            url_path = "http://service.webtel.in/printeway/v1.3/printewb2"
+                                            url_path = "https://service.webtel.in/printeway/v1.3/printewb2"
                                             ' options 3 and 4 are not supported by the live api
                                     End Select
 
@@ -1022,7 +1032,11 @@ Jumpout:
         buffer = Convert.FromBase64String(qr_text)
         ' invalid string convert string throws exception
         ims = New MemoryStream(buffer)
-        bm = New Bitmap(ims)
+        ' A bitmap made from a stream needs that stream for as long as it lives, so the one
+        ' returned is a copy and the stream can be closed.
+        Using stream_bm As New Bitmap(ims)
+            bm = New Bitmap(stream_bm)
+        End Using
         ims.Close()
         ims.Dispose()
 
@@ -1047,7 +1061,7 @@ Jumpout:
             qr_image.Save(m_qrimagefile)
             qr_image.Dispose()
         End If
-        Return True
+        Return qr_image IsNot Nothing
 
 Jumpout:
         Call writeLogEntry(Err.Description, True, "save_qrimage")
@@ -1198,6 +1212,8 @@ Jumpout:
                 download_okey = True
             End If
         Catch exp As Exception
+            If fs IsNot Nothing Then fs.Close()
+            If response IsNot Nothing Then response.Close()
             System.IO.File.Delete(localFileName)
             download_status = "Error during downloading pdf from the portal of api service provider. Details = " & exp.Message
             download_okey = False

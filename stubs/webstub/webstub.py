@@ -126,7 +126,7 @@ def generate_ewb(body):
         return refuse('202', 'Document number or date is missing.')
     no, today = next(EWB_NO), datetime.date.today()
     days = max(1, math.ceil(float(doc.get('transdistance') or 0) / 200))
-    EWBS[str(no)] = dict(doc, ewbno=str(no), ewbdt=today.isoformat(), cancel=None,
+    EWBS[str(no)] = dict(doc, ewbno=str(no), ewbdt=now(), cancel=None,
                          validupto=(today + datetime.timedelta(days=days - 1)).isoformat() + ' 23:59:00')
     rec = EWBS[str(no)]
     return {'IsSuccess': 'true', 'EwbNo': rec['ewbno'], 'EwbDt': rec['ewbdt'], 'ValidUpto': rec['validupto'],
