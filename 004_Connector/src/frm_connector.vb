@@ -43,7 +43,7 @@ Public Class frm_connector
         WindowState = FormWindowState.Minimized
         Me.Hide()
 
-        parge_args()
+        parse_args()
 
         Dim delete_data_file, delete_schema_file, delete_result_file As Boolean
         delete_data_file = True
@@ -80,9 +80,9 @@ Public Class frm_connector
 
                 Case CALL_MODE.CREATE_FINAL_XML_DATA
                     Dim dt As DataTable = read_query("select * from [" & pData.target_table_name & "]")
-                    Dim str_ As String = convert_datatable_to_xml(dt, pData.table_data_file, True)
+                    Dim xml_file As String = convert_datatable_to_xml(dt, pData.table_data_file, True)
                     'check if error message has been returned...
-                    delete_data_file = str_ = ""
+                    delete_data_file = xml_file = ""
 
                 Case CALL_MODE.CLEAN_UP
                     release_connection(pData.drop_tables)
@@ -123,7 +123,7 @@ cleanup:
 
     End Sub
 
-    Private Sub parge_args()
+    Private Sub parse_args()
 
         On Error GoTo errHandler
 
@@ -142,7 +142,7 @@ cleanup:
 
         Select Case CInt(Val(args(1)))
 
-            Case 1
+            Case CALL_MODE.CHECK_TABLE_N_TRANSFER
                 skey = get_param_value(args, 2)
                 If skey <> "" Then pData.target_table_name = skey Else GoTo incorrect_args
 
@@ -154,7 +154,7 @@ cleanup:
 
                 pData.cMode = CALL_MODE.CHECK_TABLE_N_TRANSFER
 
-            Case 2
+            Case CALL_MODE.CREATE_FINAL_XML_DATA
                 skey = get_param_value(args, 2)
                 If skey <> "" Then pData.target_table_name = skey Else GoTo incorrect_args
 
@@ -167,7 +167,7 @@ cleanup:
 
                 pData.cMode = CALL_MODE.CREATE_FINAL_XML_DATA
 
-            Case 3
+            Case CALL_MODE.CLEAN_UP
                 skey = get_param_value(args, 2)
                 If skey <> "" Then
                     pData.drop_tables = skey.Split(","c)
