@@ -74,7 +74,7 @@ Public Class frm_uploader
         Me.Hide()
 
         writeLogEntry("Reading and verifying commandline parameters...")
-        If parge_args() = True Then
+        If parse_args() = True Then
             writeLogEntry("Application mode set to " & IIf(m_upload_mode = MODE.eINVOICE, "eInvoice", "eWayBill") & IIf(m_iscancel = True, " Cancel", "") & "...")
             writeLogEntry("Uploading json file and writing response...")
             call execute()
@@ -106,7 +106,7 @@ Jumpout:
 
     End Sub
 
-    Private Function parge_args() As Boolean
+    Private Function parse_args() As Boolean
         ' return true if args are OK else false
 
         ' The parameters objList can be passed in any order. Just prefix each valaue by an appropriate switch.
@@ -123,7 +123,7 @@ Jumpout:
         '                                               4 print eway bill details 4 (last two only work for WEBTEL sandbox EWB)
         ' switch -img for qr image file with path...if not provided no image is genrated.
 
-        Dim lst() As String, j As Integer, v As String, p As String
+        Dim lst() As String, j As Integer, v As String
         Dim parg_value As Double
 
         On Error GoTo Jumpout
@@ -177,13 +177,13 @@ Jumpout:
                 Case "-downpdf"
                     parg_value = Val(lst(j + 1).Trim)
                     Select Case parg_value
-                        Case 1
+                        Case DOWN_PDF.PDF_OPTION_ONE
                             m_download_pdf_option = DOWN_PDF.PDF_OPTION_ONE
-                        Case 2
+                        Case DOWN_PDF.PDF_OPTION_TWO
                             m_download_pdf_option = DOWN_PDF.PDF_OPTION_TWO
-                        Case 3
+                        Case DOWN_PDF.PDF_OPTION_THREE
                             m_download_pdf_option = DOWN_PDF.PDF_OPTION_THREE
-                        Case 4
+                        Case DOWN_PDF.PDF_OPTION_FOUR
                             m_download_pdf_option = DOWN_PDF.PDF_OPTION_FOUR
                         Case Else
                             m_download_pdf_option = DOWN_PDF.PDF_OPTION_NONE
@@ -1073,7 +1073,7 @@ Jumpout:
 
     Private Function download_pdf(pdfpath_from_server As String) As Object()
         Dim retval() As Object
-        Dim u As String
+        Dim pdf_file As String
         On Error GoTo Jumpout
         retval = {False, ""}
 
@@ -1083,21 +1083,21 @@ Jumpout:
         If pdf_filename.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 Then
             Err.Raise(5, "download_pdf", "Invalid pdf file name received from server.")
         End If
-        u = Path.Combine(m_download_path, pdf_filename)
+        pdf_file = Path.Combine(m_download_path, pdf_filename)
 
         ' delete the existing files
-        File.Delete(u)
+        File.Delete(pdf_file)
 
-        Dim args As String() = {pdfpath_from_server, u}
+        Dim args As String() = {pdfpath_from_server, pdf_file}
 
         BackgroundWorker1.RunWorkerAsync(args)  ' thi is global BG worker; we need to wait till it complets
         While BackgroundWorker1.IsBusy
             Application.DoEvents()
         End While
         m_errvar = download_status
-        If File.Exists(u) Then
+        If File.Exists(pdf_file) Then
             retval(0) = download_okey
-            retval(1) = u
+            retval(1) = pdf_file
 
             Return retval
         End If
@@ -1106,8 +1106,8 @@ Jumpout:
         If Err.Description <> "" Then
             m_errvar = Err.Description
         End If
-        If u <> "" Then
-            File.Delete(u)
+        If pdf_file <> "" Then
+            File.Delete(pdf_file)
         End If
         Call writeLogEntry(m_errvar, True, "download_pdf")
 
@@ -1115,25 +1115,25 @@ Jumpout:
     End Function
 
     Private Function download_pdf(waybill_no As String, waybill_date As String, pdf_64 As String) As String
-        Dim u As String
+        Dim pdf_file As String
         On Error GoTo Jumpout
 
         If waybill_no.Trim().IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 Then
             Err.Raise(5, "download_pdf", "Invalid e-waybill number received from server.")
         End If
-        u = Path.Combine(m_download_path, waybill_no.Trim() & "_" & Format(CDate(waybill_date.Trim()), "yyyyMMdd_HHmmss") & ".pdf")
+        pdf_file = Path.Combine(m_download_path, waybill_no.Trim() & "_" & Format(CDate(waybill_date.Trim()), "yyyyMMdd_HHmmss") & ".pdf")
 
-        System.IO.File.Delete(u)
-        System.IO.File.WriteAllBytes(u, Convert.FromBase64String(pdf_64))
+        System.IO.File.Delete(pdf_file)
+        System.IO.File.WriteAllBytes(pdf_file, Convert.FromBase64String(pdf_64))
 
         m_errvar = ""
-        Return u
+        Return pdf_file
 
 Jumpout:
         m_errvar = Err.Description
         Call writeLogEntry(m_errvar, True, "download_pdf_64")
-        If u <> "" Then
-            File.Delete(u)
+        If pdf_file <> "" Then
+            File.Delete(pdf_file)
         End If
         Return ""
     End Function
