@@ -114,7 +114,7 @@ Public Class frmfile_uploader
         Hide()
 
         writeLogEntry("Reading and verifying commandline parameters...")
-        If parge_args() = False Then
+        If parse_args() = False Then
             GoTo errHandler
         End If
         writeLogEntry("Application mode set to " & IIf(m_upload_mode = MODE.FTP, "FTP Upload only", "FTP Upload and on success, push message to WHATSAPP") & "...")
@@ -243,7 +243,7 @@ CloseApp:
         Return value
     End Function
 
-    Private Function parge_args() As Boolean
+    Private Function parse_args() As Boolean
         On Error GoTo errHandler
 
         Dim ctr As Integer
@@ -427,7 +427,7 @@ errHandler:
     Private Function check_config_data() As Boolean
         On Error GoTo errHandler
         ' A missing appSettings key gives Nothing, and Trim then throws; that lands in errHandler
-        ' and is logged here. Plain validation failures skip this log, and parge_args logs
+        ' and is logged here. Plain validation failures skip this log, and parse_args logs
         ' m_errvar instead.
         Dim awsprofilename As String = ConfigurationManager.AppSettings("AWSProfileName").Trim
         Dim awsbucketname As String = ConfigurationManager.AppSettings("AWSBucketName").Trim
@@ -516,8 +516,8 @@ errHandler:
                 ' A missing key makes SelectToken return Nothing and GetType then throws a
                 ' NullReferenceException. That exception, like a missing property further down, is
                 ' reported as an empty string rather than an error message.
-                Dim e As String = dsj.SelectToken(key).GetType.FullName
-                If e = "Newtonsoft.Json.Linq.JArray" Then
+                Dim token_type As String = dsj.SelectToken(key).GetType.FullName
+                If token_type = "Newtonsoft.Json.Linq.JArray" Then
                     Dim dsj_array As Newtonsoft.Json.Linq.JArray = Nothing
                     If subkey = "" Then
                         dsj_array = DirectCast(dsj(key), Newtonsoft.Json.Linq.JArray)
@@ -530,7 +530,7 @@ errHandler:
                         ' Only the first element of the array is read.
                         result(1) = {dsj_array(0)(anyItemName).ToString}
                     End If
-                ElseIf e = "Newtonsoft.Json.Linq.JObject" Then
+                ElseIf token_type = "Newtonsoft.Json.Linq.JObject" Then
                     If anyItemName = "" Then
                         ' With no item name, the object yields its guid_DocNo, docNo, orderId and
                         ' message fields, in that order.
@@ -539,12 +539,11 @@ errHandler:
                                      dsj(key)("orderId").ToString,
                                      dsj(key)("message").ToString}
                     Else
-                        Dim t1 As String = anyItemName
                         ' anyItemName is a dotted path of one or two parts; for example, "a.b"
                         ' reads key, then a, then b. With a subkey, the path starts at the first
                         ' element of that subkey's array. Three or more parts leave (1) as
                         ' Nothing, and a caller's (1)(0) then fails.
-                        Dim arr As String() = t1.Split(".")
+                        Dim arr As String() = anyItemName.Split(".")
 
                         Select Case arr.GetUpperBound(0) + 1
                             Case 1
@@ -730,9 +729,9 @@ GoSWAddData:
                                                                 return_response_column_name(rp_colname), _
                                                                 rp_value})
         Else
-            Dim oDataRows As DataRow = data_response.Rows.Find({api_type.ToString, _
+            Dim existing_row As DataRow = data_response.Rows.Find({api_type.ToString, _
                                                                  return_response_column_name(rp_colname)})
-            If Not oDataRows Is Nothing Then
+            If Not existing_row Is Nothing Then
                 update_datatable(data_response, HEADER_CONTAINER_COL1, return_response_column_name(rp_colname), HEADER_CONTAINER_COL2, rp_value, HEADER_CONTAINER_COL0, api_type.ToString)
             Else
                 ' A key not yet present jumps back to the add branch above.
@@ -788,12 +787,11 @@ errHandler:
         End If
     End Sub
     Private Sub execute_ftp_only()
-        On Error GoTo CloseApp
+        On Error GoTo errHandler
 
 
-        Dim fileupload As String = ""
-        Dim sample As New ErpFileUploader.AmazonS3Demo.AmazonUploader
-        With sample
+        Dim uploader As New ErpFileUploader.AmazonS3Demo.AmazonUploader
+        With uploader
             .File_to_upload = m_fileinput
             .BucketName = ConfigurationManager.AppSettings("AWSBucketName").Trim
             .SubDirectoryInBucket = ConfigurationManager.AppSettings("AWSSubBucketName").Trim
@@ -812,7 +810,7 @@ errHandler:
         End With
         writeLogEntry("Response written in the disk...")
         Exit Sub
-CloseApp:
+errHandler:
         writeLogEntry(Err().Description, True, "execute_ftp_only")
         aws_web_url = ""
     End Sub
@@ -989,20 +987,20 @@ errHandler:
 
     Private Function execute_optin() As Boolean
         On Error GoTo errHandler
-        Dim optin_reusult As String = process_api(API_TYPE.OPTIN)
-        If optin_reusult = ERROR_CODE Then
+        Dim optin_result As String = process_api(API_TYPE.OPTIN)
+        If optin_result = ERROR_CODE Then
             GoTo errHandler
         End If
 
         ' The opt-in reply's timeStamp is stored as its ResponseId.
-        update_response_data(API_TYPE.OPTIN, API_RESPONSE_COLUMNS.RP_ResponseId, parse_json(optin_reusult, WHATSAPP_JSON_RESPONSEKEY, , "timeStamp")(1)(0).ToString)
+        update_response_data(API_TYPE.OPTIN, API_RESPONSE_COLUMNS.RP_ResponseId, parse_json(optin_result, WHATSAPP_JSON_RESPONSEKEY, , "timeStamp")(1)(0).ToString)
         ' Only success "true" maps to S; anything else, including a missing field, maps to F.
-        update_response_data(API_TYPE.OPTIN, API_RESPONSE_COLUMNS.RP_Sent_Failed, IIf(parse_json(optin_reusult, WHATSAPP_JSON_RESPONSEKEY, , "success")(1)(0).ToString.ToLower = "true", "S", "F"))
-        update_response_data(API_TYPE.OPTIN, API_RESPONSE_COLUMNS.RP_ErrorCode, parse_json(optin_reusult, WHATSAPP_JSON_RESPONSEKEY, , "status")(1)(0).ToString)
-        update_response_data(API_TYPE.OPTIN, API_RESPONSE_COLUMNS.RP_ErrorDescription, parse_json(optin_reusult, WHATSAPP_JSON_RESPONSEKEY, , "message")(1)(0).ToString)
+        update_response_data(API_TYPE.OPTIN, API_RESPONSE_COLUMNS.RP_Sent_Failed, IIf(parse_json(optin_result, WHATSAPP_JSON_RESPONSEKEY, , "success")(1)(0).ToString.ToLower = "true", "S", "F"))
+        update_response_data(API_TYPE.OPTIN, API_RESPONSE_COLUMNS.RP_ErrorCode, parse_json(optin_result, WHATSAPP_JSON_RESPONSEKEY, , "status")(1)(0).ToString)
+        update_response_data(API_TYPE.OPTIN, API_RESPONSE_COLUMNS.RP_ErrorDescription, parse_json(optin_result, WHATSAPP_JSON_RESPONSEKEY, , "message")(1)(0).ToString)
 
         m_errvar = ""
-        Return parse_json(optin_reusult, WHATSAPP_JSON_RESPONSEKEY, , "success")(1)(0).ToString.ToLower = "true"
+        Return parse_json(optin_result, WHATSAPP_JSON_RESPONSEKEY, , "success")(1)(0).ToString.ToLower = "true"
 
 errHandler:
         If Err().Description <> "" Then
