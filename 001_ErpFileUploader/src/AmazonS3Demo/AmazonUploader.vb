@@ -98,12 +98,12 @@ Namespace AmazonS3Demo
         ''' Uploads the file set in File_to_upload and returns True or False. On True, WebUrl holds
         ''' the address and ErrorDesc is "". On False, WebUrl is "" and ErrorDesc holds the error
         ''' description. Any runtime error anywhere in the body, including creating the client,
-        ''' jumps to L0 instead of reaching the caller.
+        ''' jumps to errHandler instead of reaching the caller.
         ''' </summary>
         Public Function sendFileToS3() As Boolean
             ' Because of this unstructured handler, exceptions never leave the method. Callers
             ' must check the Boolean and ErrorDesc instead of catching anything.
-            On Error GoTo L0
+            On Error GoTo errHandler
             ' The region is fixed to us-east-1 here; no property changes it. The keys are whatever
             ' was last assigned through AccessKey and SecretKey, and empty strings if they were
             ' never set.
@@ -134,7 +134,7 @@ Namespace AmazonS3Demo
             fileTransferUtility.Dispose()
             s3Client.Dispose()
             ' The address is built only after Upload has returned without an error. A failed
-            ' transfer jumps to L0 before this line, so WebUrl never points at an object that was
+            ' transfer jumps to errHandler before this line, so WebUrl never points at an object that was
             ' not written. The object lies under the subfolder, so the address names it too.
             _weburl = getWebUrl(If(_subDirectoryInBucket = "", _fileNameInS3, _subDirectoryInBucket + "/" + _fileNameInS3))
             ' Success clears ErrorDesc here, after getWebUrl and get_file_mimetype have run. So a
@@ -143,7 +143,7 @@ Namespace AmazonS3Demo
             _error = ""
             Return True
 ' This label is reached only by an error jump, because the success path returns just above it.
-L0:
+errHandler:
             _error = Err.Description
             If fileTransferUtility IsNot Nothing Then fileTransferUtility.Dispose()
             If s3Client IsNot Nothing Then s3Client.Dispose()
@@ -158,22 +158,21 @@ L0:
         ''' create_mime_container. It never raises and always returns a type.
         ''' </summary>
         Private Function get_file_mimetype(file_to_upload As String) As String
-            On Error GoTo L0
+            On Error GoTo errHandler
             ' The whole extension table is rebuilt on every call; nothing caches it between
             ' uploads.
             Dim mime_table = create_mime_container()
-            ' If the table is Nothing, execution skips the If and falls straight through into L0,
+            ' If the table is Nothing, execution skips the If and falls straight through into errHandler,
             ' because nothing returns between here and the label.
             If mime_table IsNot Nothing Then
                 ' DataTable string comparison is case-insensitive by default, so "Invoice.PDF"
                 ' gives the filter "file_format='.PDF'", which matches the ".pdf" row and yields
                 ' "application/pdf". An extension with no row, or no extension at all (filter
                 ' "file_format=''"), leaves Select with an empty array. Then (0) raises and
-                ' control lands on L0.
-                Dim mime_type = mime_table.Select("file_format='" + System.IO.Path.GetExtension(file_to_upload) + "'")(0)("mime_type").ToString()
-                Return mime_type
+                ' control lands on errHandler.
+                Return mime_table.Select("file_format='" + System.IO.Path.GetExtension(file_to_upload) + "'")(0)("mime_type").ToString()
             End If
-L0:
+errHandler:
             ' This stores the lookup failure, for example an index error when no row matched. The
             ' fallback type is still returned, so the upload goes ahead.
             _error = Err.Description
@@ -187,10 +186,10 @@ L0:
         ''' Get all file mime types.
         ''' </summary>
         Private Function create_mime_container() As DataTable
-            ' Any error while adding columns or rows jumps to L0 and returns Nothing. Any rows
+            ' Any error while adding columns or rows jumps to errHandler and returns Nothing. Any rows
             ' added before the error are discarded, and the caller then falls back to its default
             ' type.
-            On Error GoTo L0
+            On Error GoTo errHandler
             Dim tb As New DataTable("mime_type")
             ' The names "file_format" and "mime_type" are repeated in every addDataRow call and in
             ' the filter and field read in get_file_mimetype. Renaming a column means changing all
@@ -761,12 +760,12 @@ L0:
             Me.addDataRow(tb, New String() {"file_format", "mime_type"}, New Object() {".xwd", "image/x-xwindowdump"})
             Me.addDataRow(tb, New String() {"file_format", "mime_type"}, New Object() {".z", "application/x-compress"})
             Me.addDataRow(tb, New String() {"file_format", "mime_type"}, New Object() {".zip", "application/x-zip-compressed"})
-            ' The table is returned only when it holds rows. An empty table falls through to L0
+            ' The table is returned only when it holds rows. An empty table falls through to errHandler
             ' and returns Nothing, with whatever Err.Description holds at that point.
             If tb.Rows.Count <> 0 Then
                 Return tb
             End If
-L0:
+errHandler:
             ' The description stored here is later overwritten by sendFileToS3 when the upload
             ' itself succeeds.
             _error = Err.Description
@@ -780,26 +779,26 @@ L0:
         ''' in _error.
         ''' </summary>
         Private Function getWebUrl(fileNameInS3 As String) As String
-            On Error GoTo L0
+            On Error GoTo errHandler
             ' AppSettings returns Nothing for a missing key, so Trim then raises and the handler
             ' reports that exception's description. A key that is present but blank or only spaces
             ' trims to "" and takes the branch below instead.
-            Dim vls As String = Configuration.ConfigurationManager.AppSettings("AWSWebUrlEndpoint").Trim()
-            If vls = "" Then
+            Dim web_url_endpoint As String = Configuration.ConfigurationManager.AppSettings("AWSWebUrlEndpoint").Trim()
+            If web_url_endpoint = "" Then
                 ' Assigning Err.Description does not raise an error. It only sets the text that
-                ' the handler at L0 copies into _error, and the GoTo is what actually transfers
+                ' the handler copies into _error, and the GoTo is what actually transfers
                 ' control.
                 Err.Description = "WebUrl not defined."
-                GoTo L0
+                GoTo errHandler
             End If
             ' This adds a slash only when one is missing, so exactly one slash separates endpoint
             ' and name. For example, "base" or "base/" with "inv.pdf" both give "base/inv.pdf".
-            If Not vls.EndsWith("/") Then vls = vls + "/"
+            If Not web_url_endpoint.EndsWith("/") Then web_url_endpoint = web_url_endpoint + "/"
             ' This clears any description a previous call left in _error before handing back a
             ' real address.
             _error = ""
-            Return vls + fileNameInS3
-L0:
+            Return web_url_endpoint + fileNameInS3
+errHandler:
             _error = Err.Description
             ' The caller sees a non-empty string that carries the reason after " - ". For example,
             ' a blank setting returns "Undefined - WebUrl not defined.".
